@@ -1,6 +1,6 @@
 Imports System.Data
 Imports System.Data.SqlClient
-Imports DB.LSBAct.DAT.InspectClass
+Imports UI.Inspect.Web.InspectClass
 Imports ToolsFun
 Imports ToolsFun.WebMsgFun
 Imports ToolsFun.WebDateFun

@@ -17,7 +17,7 @@ Imports ToolsFun.MsDbFun
 ''' exempt-items report. The menu's FunFlag chooses between the list and save mode and the print
 ''' mode.
 ''' </summary>
-Class FrmInspectSetting
+Public Class FrmInspectSetting
     Inherits System.Web.UI.Page
 
     ''' <summary>
