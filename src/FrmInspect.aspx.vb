@@ -231,7 +231,7 @@ Public Class FrmInspect
         End If
 
 
-        dtb = GetInspectDT(intDefYear, Server.HtmlEncode(TBBDate.Text), Server.HtmlEncode(Me.TBEDate.Text), 0, Server.HtmlEncode(Me.DDLPlan.SelectedValue), Server.HtmlEncode(DDLWorkDep.SelectedValue), Server.HtmlEncode(TBPayName.Text), Replace(Server.HtmlEncode(TBMoney.Text), ",", ""), Server.HtmlEncode(TBMemo.Text), Server.HtmlEncode(DDLStatus.SelectedValue), Server.HtmlEncode(TBAcmWordNum.Text), stroul)
+        dtb = GetInspectDT(intDefYear, Server.HtmlEncode(TBBDate.Text), Server.HtmlEncode(Me.TBEDate.Text), 0, Server.HtmlEncode(Me.DDLPlan.SelectedValue), Server.HtmlEncode(DDLWorkDep.SelectedValue), Server.HtmlEncode(TBPayName.Text), Val(Replace(Server.HtmlEncode(TBMoney.Text), ",", "")), Server.HtmlEncode(TBMemo.Text), Server.HtmlEncode(DDLStatus.SelectedValue), Server.HtmlEncode(TBAcmWordNum.Text), stroul)
         DataGrid1.DataSource = dtb
         DataGrid1.DataBind()
 

@@ -922,7 +922,8 @@ Public Class FrmInspectSetting
                   "  Left Join actMain1 M1 on M1.acmYear=DS.acmYear and M1.acmNo=DS.acmNoPrv And M1.acmNo1=DS.acmNo1 " & vbCrLf & _
                   "  Left Join codPlanCode PN On PN.codCodeVer = DS.acvOutlayYear And DS.acvPlanCode Like PN.plnPlanCode +'%' And PN.plnLevel=4 " & vbCrLf & _
                   "  Left Join codOutlayCode O On O.codCodeVer = DS.acvOutlayYear  And DS.acvOutlayCode  Like  O.oulOutlayCode +'%' And O.oulLevel=1 " & vbCrLf & _
-                  "  Left Join Report8 R On DS.acmYear=R.acmYear And DS.acmNo=R.acmNo And DS.acmNo1=R.acmNo1 " & vbCrLf
+                  "  Left Join Report8 R On DS.acmYear=R.acmYear And DS.acmNo=R.acmNo And DS.acmNo1=R.acmNo1 " & vbCrLf & _
+                  "  Left Join actPay PP On PP.acmYear=DS.acmYear And PP.acmNo=IsNull(DS.acmNoPrv, DS.acmNo)  And IsNull(PP.acmNo1,0)=DS.acmNo1 And IsNull(PP.acpPayYear,0)=IsNull(DS.acpPayYear,0) And IsNull(PP.acpPayNo,0)=IsNull(DS.acpPayNo,0) " & vbCrLf
         ' Unlike the list, a line with a zero amount is left out even when it has an adjustment
         ' amount.
         strSQL &= " Where 1=1 And IsNull(acvMoney,0) <>0 " & vbCrLf
@@ -1007,7 +1008,7 @@ Public Class FrmInspectSetting
             End If
 
             If Trim(TBPayName.Text) <> "" Then
-                .Parameters.Add(New SqlClient.SqlParameter("@parPayName", TBAcmWordNum.Text & "%"))
+                .Parameters.Add(New SqlClient.SqlParameter("@parPayName", TBPayName.Text & "%"))
             End If
 
         End With

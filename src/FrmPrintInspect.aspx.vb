@@ -198,6 +198,10 @@ Public Class FrmPrintInspect
     End Sub
 
     Private Sub LoadOulData(Optional ByVal parOulCode As String = Nothing)
+        Dim intYear As Integer = 0
+        If DDLPlan.SelectedValue.IndexOf(":") > 0 Then intYear = Val(DDLPlan.SelectedValue.Split(":")(0))
+        SetItems(DDLOul, GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intYear, , , , Date.Today.Date, "=1", ":", True), "......")
+        If parOulCode <> Nothing Then DDLOul.SelectedIndex = FindIdx(DDLOul.Items, IIf(intYear = 0, intDefYear, intYear) & ":" & parOulCode)
     End Sub
 
     Private Sub GetProviesPlan()
