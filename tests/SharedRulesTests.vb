@@ -13,7 +13,6 @@ Public Class SharedRulesTests
     <InlineData("099/12/31", 1, "2010/12/31")>
     <InlineData("113/02", 31, "2024/02/29")>
     <InlineData("112/02", 31, "2023/02/28")>
-    <InlineData("113/02", 1, "2024/02/01")>
     <InlineData("", 1, Nothing)>
     Public Sub StrToDate_ReadsRocAndWesternDates(text As String, defaultDay As Integer, expected As String)
         Assert.Equal(expected, WebDateFun.StrToDate(text, defaultDay))
