@@ -59,4 +59,18 @@ Public Class TestData
         Exec("INSERT INTO actVisa (acmYear, acmNo, acvNo, acvOutlayYear, acvPlanCode, acvOutlayCode, acvAccKind, acvMoney, acvMemo)" &
              " VALUES (@p0, @p1, 1, @p0, @p2, @p3, '1', @p4, @p5)", Year, acmNo, planCode, outlayCode, money, memo)
     End Sub
+
+    ''' <summary>One more actVisa line of a voucher that Voucher made.</summary>
+    Public Shared Sub VisaLine(ByVal acmNo As Integer, ByVal acvNo As Integer, ByVal money As Decimal, ByVal planCode As String, ByVal outlayCode As String)
+        Exec("INSERT INTO actVisa (acmYear, acmNo, acvNo, acvOutlayYear, acvPlanCode, acvOutlayCode, acvAccKind, acvMoney)" &
+             " VALUES (@p0, @p1, @p2, @p0, @p3, @p4, '1', @p5)", Year, acmNo, acvNo, planCode, outlayCode, money)
+    End Sub
+
+    ''' <summary>A payment (actPay, paid today) of a voucher's first line with one actPayVisa line.</summary>
+    Public Shared Sub PayLine(ByVal acmNo As Integer, ByVal payNo As Integer, ByVal money As Decimal, ByVal payName As String, ByVal planCode As String, ByVal outlayCode As String)
+        Exec("INSERT INTO actPay (acmYear, acmNo, acpPayYear, acpPayNo, acmNo1, acpPayMonth, acpPayDay, acpPayName) VALUES (@p0, @p1, @p0, @p2, 0, @p3, @p4, @p5)",
+             Year, acmNo, payNo, Date.Today.Month, Date.Today.Day, payName)
+        Exec("INSERT INTO actPayVisa (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acmNoPrv, acvOutlayYear, acvPlanCode, acvOutlayCode, acvAccKind, acvMoney)" &
+             " VALUES (@p0, @p1, 1, 0, 0, 0, 0, @p0, @p2, 1, @p1, @p0, @p3, @p4, '1', @p5)", Year, acmNo, payNo, planCode, outlayCode, money)
+    End Sub
 End Class

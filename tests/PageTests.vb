@@ -1,0 +1,114 @@
+Imports System.Net
+Imports System.Text.RegularExpressions
+
+''' <summary>The pages' jobs through the served site, signed in through the sign-in stand-in.</summary>
+Public Class PageTests
+    Private Shared Function Words(ByVal word As String) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {{"TBAcmWordNum", word}}
+    End Function
+
+    Private Shared Function Flag(ByVal table As String, ByVal acmNo As Integer, Optional ByVal acvNo As Integer = 1) As Object
+        Return TestData.Exec("SELECT inspect FROM " & table & " WHERE acmYear=@p0 AND acmNo=@p1 AND acvNo=@p2", TestData.Year, acmNo, acvNo)
+    End Function
+
+    Private Shared Function Marks(ByVal acmNo As Integer) As Integer
+        Return CInt(TestData.Exec("SELECT COUNT(*) FROM RptDtl08 WHERE acmYear=@p0 AND acmNo=@p1 AND acvNo=0 AND acmNo1=0 AND inspect=1", TestData.Year, acmNo))
+    End Function
+
+    <Fact>
+    Public Sub FrmInspect_ListsTheDateRangesVouchersAndSavesAndRemovesTheCheckMark()
+        TestData.Voucher(2001, "P2001", 12345, "頁測戊商行", TestData.BranchPlan, "04")
+        TestData.Voucher(2002, "P2002", 777, "頁測戊商行", TestData.BranchPlan, "04")
+        TestData.Exec("UPDATE actMain SET acmMarkDate=@p0 WHERE acmYear=@p1 AND acmNo=2002", Date.Today.AddMonths(-1), TestData.Year)
+        Dim s As WebSession = WebSession.SignedIn()
+        s.GetPage("/src/FrmInspect.aspx")
+        s.Post("BtnListData", New Dictionary(Of String, String) From {{"TBPayName", "頁測戊"}})
+        Assert.Contains("P2001", s.Html)
+        Assert.Contains("12,345", s.Html)
+        Assert.DoesNotContain("P2002", s.Html)
+
+        s.Post("BtnSave", New Dictionary(Of String, String) From {{s.CheckBoxes("CBdgSelect").Single(), "on"}})
+        Assert.Equal(1, Marks(2001))
+        Assert.DoesNotContain("P2001", s.Html)
+
+        s.Post("BtnListData", New Dictionary(Of String, String) From {{"DDLStatus", "1"}})
+        Dim box As String = s.CheckBoxes("CBdgSelect").Single()
+        Assert.Contains("P2001", s.Html)
+        s.Post("BtnSave", New Dictionary(Of String, String) From {{box, Nothing}})
+        Assert.Equal(0, Marks(2001))
+    End Sub
+
+    <Fact>
+    Public Sub FrmInspectSetting_ListsPagesAndMarksAVisaLineAndAPaymentLineEachInItsTable()
+        TestData.Voucher(2101, "P2101", 100, "頁測乙", TestData.BranchPlan, "04")
+        For i As Integer = 2 To 25
+            TestData.VisaLine(2101, i, 100 * i, TestData.BranchPlan, "04")
+        Next
+        TestData.Voucher(2102, "P2102", 800, "頁測丙", TestData.BranchPlan, "03")
+        TestData.PayLine(2102, 1, 800, "頁測丙", TestData.BranchPlan, "03")
+        Dim s As WebSession = WebSession.SignedIn()
+        s.GetPage("/src/FrmInspectSetting.aspx?MenuID=INSP01")
+        s.Post("BtnList", Words("P2101"))
+        Assert.Equal(20, s.CheckBoxes("CBdgSelect").Count)
+        Assert.Contains("2,000", s.Html)
+
+        Dim pager As String = Regex.Match(WebUtility.HtmlDecode(s.Html), "__doPostBack\('([^']*)',''\)"">2</a>").Groups(1).Value
+        s.Post("", Nothing, pager)
+        Assert.Equal(5, s.CheckBoxes("CBdgSelect").Count)
+        Assert.Contains("2,100", s.Html)
+        Assert.DoesNotContain("2,000", s.Html)
+        s.Post("BtnSave", New Dictionary(Of String, String) From {{s.CheckBoxes("CBdgSelect")(0), "on"}})
+        Assert.Equal(1, CInt(Flag("actVisa", 2101, 21)))
+        Assert.Equal(1, CInt(TestData.Exec("SELECT COUNT(*) FROM actVisa WHERE acmYear=@p0 AND acmNo=2101 AND inspect=1", TestData.Year)))
+
+        s.Post("BtnList", Words("P2102"))
+        s.Post("BtnSave", New Dictionary(Of String, String) From {{s.CheckBoxes("CBdgSelect").Single(), "on"}})
+        Assert.Equal(1, CInt(Flag("actPayVisa", 2102)))
+        Assert.Null(Flag("actVisa", 2102))
+    End Sub
+
+    <Fact>
+    Public Sub FrmEditInspectMemo_StoresTheNoteABlankOneAsNullAndWithCBAllMarksTheVouchersLines()
+        TestData.Voucher(2201, "P2201", 500, "頁測丁", TestData.BranchPlan, "04", "原摘要")
+        TestData.VisaLine(2201, 2, 300, TestData.BranchPlan, "04")
+        TestData.PayLine(2201, 1, 500, "頁測丁", TestData.BranchPlan, "04")
+        Dim s As WebSession = WebSession.SignedIn()
+        s.GetPage("/src/FrmInspectSetting.aspx?MenuID=INSP01")
+        s.Post("BtnList", Words("P2201"))
+        Dim link As String = WebUtility.HtmlDecode(Regex.Match(s.Html, "href=""(FrmEditInspectMemo\.aspx[^""]*)""").Groups(1).Value)
+        Assert.Contains("acmno=2201", link)
+        s.GetPage("/src/" & link)
+        Assert.Contains("原摘要", s.Html)
+        Dim memo = Function() TestData.Exec("SELECT acmMemo FROM Report8 WHERE acmYear=@p0 AND acmNo=2201 AND acmNo1=0", TestData.Year)
+
+        s.Post("BtnSave", New Dictionary(Of String, String) From {{"TBMemo", "查核備註"}})
+        Assert.Contains("存檔成功。", s.Html)
+        Assert.Equal("查核備註", memo())
+        Assert.Null(Flag("actVisa", 2201))
+
+        s.Post("BtnSave", New Dictionary(Of String, String) From {{"TBMemo", "  "}})
+        Assert.Null(memo())
+        Assert.Equal(1, CInt(TestData.Exec("SELECT COUNT(*) FROM Report8 WHERE acmYear=@p0 AND acmNo=2201", TestData.Year)))
+
+        s.Post("BtnSave", New Dictionary(Of String, String) From {{"TBMemo", "查核備註"}, {"CBAll", "on"}})
+        Assert.Equal(1, CInt(Flag("actVisa", 2201)))
+        Assert.Equal(1, CInt(Flag("actVisa", 2201, 2)))
+        Assert.Equal(1, CInt(Flag("actPayVisa", 2201)))
+    End Sub
+
+    <Fact>
+    Public Sub APageOpenedWithNoSessionGoesToTheSignInPage()
+        Dim s As New WebSession()
+        s.GetPage("/src/FrmInspect.aspx")
+        Assert.Contains("/stubs/SignIn.aspx", s.Url)
+        Assert.Contains("BtnSignIn", s.Html)
+    End Sub
+
+    <Fact>
+    Public Sub AnUnknownMenuIdIsRefused()
+        Dim s As WebSession = WebSession.SignedIn()
+        s.GetPage("/src/FrmInspectSetting.aspx?MenuID=NOSUCH")
+        Assert.Contains("您沒有權限進入此單元。", s.Html)
+        Assert.DoesNotContain("BtnList", s.Html)
+    End Sub
+End Class
