@@ -111,6 +111,13 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub Report8_WithTheSubsidyOutlayChosen_LeavesTheCommissionedSheetBlank()
+        Dim book As HSSFWorkbook = Workbook(Print8(New Dictionary(Of String, String) From {{"TBBDate", ReportData.DayText}, {"TBEDate", ReportData.DayText}, {"DDLOul", TestData.Year & ":04"}}))
+        Assert.Equal(Rpt08Sheet1, Lines(SheetRows(book, 0), 1, 2, 3, 7))
+        Assert.All(Lines(SheetRows(book, 1), 1, 2, 3, 7), Sub(l) Assert.Equal("|||", l))
+    End Sub
+
+    <Fact>
     Public Sub Report8_UncheckedDownload_ShowsTheSameAmountsAsHtmlTables()
         Dim s As WebSession = Print8(New Dictionary(Of String, String) From {{"TBBDate", ReportData.DayText}, {"TBEDate", ReportData.DayText}, {"CBDownLoad", Nothing}})
         Assert.Equal("text/html", s.LastResponse.Content.Headers.ContentType.MediaType)
