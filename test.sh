@@ -6,7 +6,7 @@ cd "$(dirname "$0")"
 PG_DB=inspect_test ./start.sh --background --fresh-db || { ./stop.sh; exit 1; }
 trap ./stop.sh EXIT
 dotnet build tests/UIInspectWeb.Tests.vbproj -nologo -v q -o .run/tests || exit 1
-mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe \
+mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe \
   .run/tests/UIInspectWeb.Tests.dll -xml .run/tests/results.xml
 rc=$?
 total=$(grep -o 'total="[0-9]*"' .run/tests/results.xml | head -1 | tr -dc 0-9)

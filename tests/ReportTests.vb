@@ -70,10 +70,10 @@ Public Class ReportTests
         Return s
     End Function
 
-    Private Shared Function PrintExempt(ByVal moneyKind As String) As HSSFWorkbook
+    Private Shared Function PrintExempt(ByVal moneyKind As String, Optional ByVal payName As String = "") As HSSFWorkbook
         Dim s As WebSession = WebSession.SignedIn()
         s.GetPage("/src/FrmInspectSetting.aspx?MenuID=INSP02")
-        s.Post("BtnPrint", New Dictionary(Of String, String) From {{"TBEDate", ReportData.DayText}, {"DDLWorkDepName", "U2"}, {"DDLMoneyKind", moneyKind}})
+        s.Post("BtnPrint", New Dictionary(Of String, String) From {{"TBEDate", ReportData.DayText}, {"DDLWorkDepName", "U2"}, {"DDLMoneyKind", moneyKind}, {"TBPayName", payName}})
         Return Workbook(s)
     End Function
 
@@ -142,6 +142,12 @@ Public Class ReportTests
                       "小計||1000||1000", "02 分支計畫二|E3012-0|2000|查核備註|2000", "小計||2000||2000"}, Lines(SheetRows(book, 0), 1, 2, 4, 5, 8))
         Assert.Equal({"合計||800||800", "公務預算合計||800||800", "工作計畫甲||800||800", "01 分支計畫一|E3015-0|300||300",
                       "小計||300||300", "02 分支計畫二|E3016-0|500||500", "小計||500||500"}, Lines(SheetRows(book, 1), 1, 2, 4, 5, 8))
+    End Sub
+
+    <Fact>
+    Public Sub ExemptItems_PayeeFilter_KeepsOnlyThatPayeesLines()
+        Assert.Equal({"合計||2000||2000", "公務預算合計||2000||2000", "工作計畫甲||2000||2000", "02 分支計畫二|E3012-0|2000|查核備註|2000",
+                      "小計||2000||2000"}, Lines(SheetRows(PrintExempt("1", "受款3002"), 0), 1, 2, 4, 5, 8))
     End Sub
 
     <Fact>
