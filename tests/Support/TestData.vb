@@ -24,15 +24,6 @@ Public Class TestData
         End Using
     End Function
 
-    Public Shared Function Table(ByVal sql As String, ByVal ParamArray values() As Object) As DataTable
-        Using cmd As New SqlCommand(sql, MsDbFun.NewConn())
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Return MsDbFun.GetDbTable(cmd)
-        End Using
-    End Function
-
     ''' <summary>Units, a work plan with two branch plans, and the outlays 02, 03 and 04 of this year.</summary>
     Public Shared Sub EnsureCodes()
         If codesMade OrElse CInt(Exec("SELECT COUNT(*) FROM codDepartName WHERE dptCode='U1'")) > 0 Then codesMade = True : Return
