@@ -50,7 +50,7 @@ wait_port "$FCGI_PORT" "fastcgi-mono-server4"
 
 sed -e "s#@RUN@#$RUN#g" -e "s#@WEB_HOST@#$WEB_HOST#g" -e "s#@WEB_PORT@#$WEB_PORT#g" \
   -e "s#@FCGI_PORT@#$FCGI_PORT#g" nginx.conf > "$RUN/nginx.conf"
-nginx -c "$RUN/nginx.conf" -p "$RUN" > "$RUN/nginx.out" 2>&1 &
+nginx -c "$RUN/nginx.conf" -p "$RUN" -g "user $(id -un) $(id -gn);" > "$RUN/nginx.out" 2>&1 &
 echo $! > "$RUN/nginx.pid.start"
 wait_port "$WEB_PORT" "nginx"
 
