@@ -200,7 +200,7 @@ Public Class InspectClass
                     "           IsNull(M1.acmYear, M.acmYear) As acmYear, IsNull(M1.acmNo, M.acmNo) As acmNo  " & vbCrLf & _
                     "         , IsNull(M1.acmNo1, 0) As acmNo1, IsNull(M1.acmMarkDate, M.acmMarkDate) As acmMarkDate  " & vbCrLf & _
                     "         , ISNULL(ISNULL(NULLIF (M.acmTopWordNum, ''), NULLIF (M.acmSourWordNum, '')), M.acmWordNum) As acmWordNum, IsNull(M1.acmWorkUserNo, M.acmWorkUserNo) As acmWorkUserNo  " & vbCrLf & _
-                    "         , PN.PlanName, O.oulOutlayName, IsNull(M1.acmMoney, X.acmMoney) As acmMoney " & vbCrLf & _
+                    "         , PN.plnPlanName, O.oulOutlayName, IsNull(M1.acmMoney, X.acmMoney) As acmMoney " & vbCrLf & _
                     "         , IsNull(M1.acmPayName, M.acmPayName) As acmPayName, IsNull(M1.acmMemo, M.acmMemo) As acmMemo  " & vbCrLf & _
                     "         , IsNull(M1.acmWorkUnitNo, M.acmWorkUnitNo) As acmWorkUnitNo " & vbCrLf & _
                     "         , IsNull(RD.Inspect,0) As Inspect, DN.dptName As WorkDepName   " & vbCrLf & _
@@ -237,6 +237,8 @@ Public Class InspectClass
             Else
                 If parOulYear = Nothing Then
                     tmpTable &= " And IsNull(V1.acvOutlayYear, V.acvOutlayYear)= " & ToolsFun.WebDateFun.GetWorkCYear(Nothing, 0) & " And IsNull(V1.acvPlanCode, V.acvPlanCode) Like '" & SqlQuote(parPlanCode) & "%'  " & vbCrLf
+                Else
+                    tmpTable &= " And IsNull(V1.acvOutlayYear, V.acvOutlayYear)= " & CStr(parOulYear) & " And IsNull(V1.acvPlanCode, V.acvPlanCode) Like '" & SqlQuote(parPlanCode) & "%'  " & vbCrLf
                 End If
             End If
         End If
@@ -567,7 +569,7 @@ Public Class InspectClass
                     tmpDRv1("HelpName") = ""
                     tmpDRv1("Memo") = ""
                     tmpDTv2.Rows.Add(tmpDRv1)
-                    If tmpRecIdx > 0 And i < tmpDT.Rows.Count - 1 Then
+                    If tmpRecIdx > 0 Then
                         tmpDTv2.Rows(tmpRecIdx)("Budget") = tmpWorkAcmMoneySum
                         tmpDTv2.Rows(tmpRecIdx)("HelpMoney") = tmpWorkAcmMoneySum
                     End If
@@ -1071,7 +1073,7 @@ Public Class InspectClass
                     "                                       End ) As acpPayYear1 " & vbCrLf & _
                     "                               , PV1.acpPayNo1, PV1.acvSubNo1 " & vbCrLf & _
                     "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvPlanCode,PV.acvPlanCode),V2.acvPlanCode),V1.acvPlanCode),V.acvPlanCode) AS acvPlanCode " & vbCrLf & _
-                    "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvOutlayYear,PV.acvOutlayYear),V.acvOutlayYear),V.acvOutlayYear),V.acvOutlayYear) AS acvOutlayYear " & vbCrLf & _
+                    "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvOutlayYear,PV.acvOutlayYear),V2.acvOutlayYear),V1.acvOutlayYear),V.acvOutlayYear) AS acvOutlayYear " & vbCrLf & _
                     "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvOutlayCode,PV.acvOutlayCode),V2.acvOutlayCode),V1.acvOutlayCode),V.acvOutlayCode) AS acvOutlayCode " & vbCrLf & _
                     "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvBgtSourceCode,PV.acvBgtSourceCode),V2.acvBgtSourceCode),V1.acvBgtSourceCode),V.acvBgtSourceCode) AS acvBgtSourceCode  " & vbCrLf & _
                     "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvAccKind,PV.acvAccKind),V2.acvAccKind),V1.acvAccKind),V.acvAccKind) AS acvAccKind  " & vbCrLf & _
@@ -1095,21 +1097,22 @@ Public Class InspectClass
                     "                                               ELSE 0 END),0) AS acvAdjustMoney   " & vbCrLf & _
                     "                               , ISNULL(ISNULL(ISNULL(ISNULL(PV1.acvMemo,PV.acvMemo),V2.acvMemo),V1.acvMemo),V.acvMemo) AS acvMemo   " & vbCrLf & _
                     "                               , V.acvMoney As VMoney,V1.acvMoney As V1Money, V2.acvMoney As V2Money  " & vbCrLf & _
-                    "                               , PV.acvMoney As PVMoney,PV1.acvMoney As PV1Money  " & vbCrLf & _
-                    "                               , P1.acpMarkDate As acpMarkDateP1  " & vbCrLf
+                    "                               , PV.acvMoney As PVMoney,PV1.acvMoney As PV1Money  " & vbCrLf
 
+        ' Without dates these columns are Null: the pay and main tables may then not be joined.
         If SDate <> Nothing OrElse EDate <> Nothing Then
-            tmpSqlTxt &= " , IsNull(IsNull(IsNull(IsNull(P1.acpMemo, P.acpMemo), M2.acmMemo), M1.acmMemo), M.acmMemo) As acmMemo " & vbCrLf & _
+            tmpSqlTxt &= "                               , P1.acpMarkDate As acpMarkDateP1  " & vbCrLf & _
+                        " , IsNull(IsNull(IsNull(IsNull(P1.acpMemo, P.acpMemo), M2.acmMemo), M1.acmMemo), M.acmMemo) As acmMemo " & vbCrLf & _
                         "   , IsNull(IsNull(IsNull(P.acpPayName, M2.acmPayName), M1.acmPayName), M.acmPayName) As acmPayName"
         Else
-            tmpSqlTxt &= " , Null As acmMemo, Null As acmPayName " & vbCrLf
+            tmpSqlTxt &= " , Null As acpMarkDateP1, Null As acmMemo, Null As acmPayName " & vbCrLf
         End If
         tmpSqlTxt &= " , IsNull(PV1.acvExchNo, PV.acvExchNo)  As acvExchNo " & vbCrLf & _
                     "                               , IsNull(IsNull(IsNull(IsNull(PV1.inspect,PV.inspect), V2.inspect), V1.inspect), V.inspect) As inspect " & vbCrLf
 
         tmpSqlTxt &= "                           FROM   " & vbCrLf & _
                     "                               ActVisa V  " & vbCrLf
-        If SDate <> Nothing OrElse EDate <> Nothing Then
+        If SDate <> Nothing OrElse EDate <> Nothing OrElse parAcmBgtDepCode <> Nothing OrElse parAcmWorkDepCode <> Nothing Then
             tmpSqlTxt &= " JOIN ActMain M ON M.acmYear=V.acmYear AND M.acmNo=V.acmNo" & vbCrLf
             If SDate <> Nothing Then
                 tmpSqlTxt &= "AND (LTRIM(M.acmYear+1911)+'/'+RIGHT('0'+LTRIM(M.acmMonth),2)+'/'+RIGHT('0'+LTRIM(IsNull(M.acmDay,1)),2))>=@SDate " & vbCrLf
@@ -1120,7 +1123,7 @@ Public Class InspectClass
         End If
 
         tmpSqlTxt &= "                                  Left Join ActVisa1 V1 "
-        If SDate <> Nothing OrElse EDate <> Nothing Then
+        If SDate <> Nothing OrElse EDate <> Nothing OrElse parAcmBgtDepCode <> Nothing OrElse parAcmWorkDepCode <> Nothing Then
             tmpSqlTxt &= "JOIN ActMain1 M1 ON M1.acmYear=V1.acmYear AND M1.acmNo=IsNull(V1.acmNoPrv , V1.acmNo)  AND M1.acmNo1=V1.acmNo1" & vbCrLf
             If SDate <> Nothing Then
                 tmpSqlTxt &= "AND (LTRIM(M1.acmYear+1911)+'/'+RIGHT('0'+LTRIM(M1.acmMonth),2)+'/'+RIGHT('0'+LTRIM(IsNull(M1.acmDay,1)),2))>=@SDate " & vbCrLf
@@ -1137,7 +1140,7 @@ Public Class InspectClass
         tmpSqlTxt &= " V1.acmYear=V.acmYear And V1.acmNo=V.acmNo And V1.acvNo=V.acvNo"
 
         tmpSqlTxt &= "                                  Left Join  ActVisa2 V2 "
-        If SDate <> Nothing OrElse EDate <> Nothing Then
+        If SDate <> Nothing OrElse EDate <> Nothing OrElse parAcmBgtDepCode <> Nothing OrElse parAcmWorkDepCode <> Nothing Then
             tmpSqlTxt &= "JOIN ActMain2 M2 ON M2.acmYear=V2.acmYear AND M2.acmNo=IsNull(V2.acmNoPrv,V2.acmNo) And M2.acmNo1=V2.acmNo1 AND M2.acmNo2=V2.acmNo2" & vbCrLf
             If SDate <> Nothing Then
                 tmpSqlTxt &= "AND (LTRIM(M2.acmYear+1911)+'/'+RIGHT('0'+LTRIM(M2.acmMonth),2)+'/'+RIGHT('0'+LTRIM(IsNull(M2.acmDay,1)),2))>=@SDate " & vbCrLf
@@ -1156,7 +1159,7 @@ Public Class InspectClass
 
         tmpSqlTxt &= " FULL OUTER JOIN"
         tmpSqlTxt &= " (ActPayVisa PV "
-        If SDate <> Nothing OrElse EDate <> Nothing Then
+        If SDate <> Nothing OrElse EDate <> Nothing OrElse parAcmBgtDepCode <> Nothing OrElse parAcmWorkDepCode <> Nothing Then
             tmpSqlTxt &= " JOIN ActPay P ON P.acmYear=PV.acmYear AND P.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) AND P.acpPayYear=PV.acpPayYear AND P.acpPayNo=PV.acpPayNo" & vbCrLf
             If SDate <> Nothing Then
                 tmpSqlTxt &= "AND (LTRIM(P.acpPayYear+1911)+'/'+RIGHT('0'+LTRIM(P.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P.acpPayDay),2))>=@SDate " & vbCrLf
@@ -1168,7 +1171,7 @@ Public Class InspectClass
 
         tmpSqlTxt &= " LEFT OUTER JOIN"
         tmpSqlTxt &= "  ActPayVisa1 PV1 " & vbCrLf
-        If SDate <> Nothing OrElse EDate <> Nothing Then
+        If SDate <> Nothing OrElse EDate <> Nothing OrElse parAcmBgtDepCode <> Nothing OrElse parAcmWorkDepCode <> Nothing Then
             tmpSqlTxt &= " JOIN ActPay1 P1 ON P1.acmYear=PV1.acmYear AND P1.acmNo=IsNull(PV1.acmNoPrv, PV1.acmNo ) AND P1.acpPayYear=PV1.acpPayYear AND P1.acpPayNo=PV1.acpPayNo AND P1.acpPayNo1=PV1.acpPayNo1" & vbCrLf
             If SDate <> Nothing Then
                 tmpSqlTxt &= "AND (LTRIM(IsNull(P1.acpPayYear1, P1.acpPayYear)+1911)+'/'+RIGHT('0'+LTRIM(P1.acpPayMonth),2)+'/'+RIGHT('0'+LTRIM(P1.acpPayDay),2))>=@SDate " & vbCrLf
@@ -1312,7 +1315,7 @@ Public Class InspectClass
             tmpSqlTxt &= " , Null  As acmMemo, Null as acmPayName "
         End If
         tmpSqlTxt &= " FROM actVisa V "
-        If SDate <> Nothing OrElse EDate <> Nothing Then
+        If SDate <> Nothing OrElse EDate <> Nothing OrElse parAcmBgtDepCode <> Nothing OrElse parAcmWorkDepCode <> Nothing Then
             tmpSqlTxt &= " JOIN ActMain M ON M.acmYear=V.acmYear AND M.acmNo=V.acmNo" & vbCrLf
             If SDate <> Nothing Then
                 tmpSqlTxt &= "AND (LTRIM(M.acmYear+1911)+'/'+RIGHT('0'+LTRIM(M.acmMonth),2)+'/'+RIGHT('0'+LTRIM(IsNull(M.acmDay,1)),2))>=@SDate " & vbCrLf
@@ -1360,7 +1363,7 @@ Public Class InspectClass
             End If
         Else
             If parAcmMemo <> Nothing Then
-                tmpSqlTxt &= " And  acmMemo Like @parAcmMemo "
+                tmpSqlTxt &= " And  IsNull(acvMemo, acmMemo) Like @parAcmMemo "
             End If
         End If
         If parInspectFlag <> Nothing Then

@@ -68,6 +68,34 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub FrmInspectSetting_WithoutAnEndDate_FiltersByUnitAndByTheLinesMemo()
+        TestData.Voucher(2301, "P2301", 5000, "頁測庚", TestData.BranchPlan, "04", "餘額摘要")
+        TestData.PayLine(2301, 1, 3766, "頁測庚", TestData.BranchPlan, "04")
+        Dim s As WebSession = WebSession.SignedIn()
+        s.GetPage("/src/FrmInspectSetting.aspx?MenuID=INSP01")
+        s.Post("BtnList", New Dictionary(Of String, String) From {{"TBAcmWordNum", "P2301"}, {"TBEDate", ""}, {"DDLWorkDepName", "U1"}})
+        Assert.Contains("3,766", s.Html)
+        Assert.Contains("1,234", s.Html)
+        s.Post("BtnList", New Dictionary(Of String, String) From {{"DDLWorkDepName", ""}, {"TBMemo", "餘額摘要"}})
+        Assert.Contains("3,766", s.Html)
+        Assert.Contains("1,234", s.Html)
+    End Sub
+
+    <Fact>
+    Public Sub FrmInspectSetting_ASecondLevelLineOfAnEarlierOutlayYearShowsThatYearsPlan()
+        TestData.Voucher(2401, "P2401", 900, "頁測辛", TestData.BranchPlan, "04")
+        TestData.Exec("INSERT INTO codPlanCode (codCodeVer, plnPlanCode, plnPlanName, plnLevel) VALUES (@p0, @p1, @p2, 4)", TestData.Year - 1, TestData.BranchPlan, "舊年度分支計畫")
+        TestData.Exec("INSERT INTO actMain1 (acmYear, acmNo, acmNo1, acmMarkDate, acmMonth, acmDay, acmMoney, acmWorkUnitNo, acmBgtUnitNo) VALUES (@p0, 2401, 1, @p1, @p2, @p3, 900, 'U1', 'U1')",
+                      TestData.Year, Date.Today, Date.Today.Month, Date.Today.Day)
+        TestData.Exec("INSERT INTO actVisa1 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acvOutlayYear, acvPlanCode, acvOutlayCode, acvAccKind, acvMoney) VALUES (@p0, 2401, 1, 1, 1, @p1, @p2, '04', '1', 900)",
+                      TestData.Year, TestData.Year - 1, TestData.BranchPlan)
+        Dim s As WebSession = WebSession.SignedIn()
+        s.GetPage("/src/FrmInspectSetting.aspx?MenuID=INSP01")
+        s.Post("BtnList", Words("P2401"))
+        Assert.Contains("舊年度分支計畫", s.Html)
+    End Sub
+
+    <Fact>
     Public Sub FrmEditInspectMemo_StoresTheNoteABlankOneAsNullAndWithCBAllMarksTheVouchersLines()
         TestData.Voucher(2201, "P2201", 500, "頁測丁", TestData.BranchPlan, "04", "原摘要")
         TestData.VisaLine(2201, 2, 300, TestData.BranchPlan, "04")
