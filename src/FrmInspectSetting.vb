@@ -73,25 +73,24 @@ Public Class FrmInspectSetting
                 Show("您沒有權限進入此單元。")
                 Response.End()
             Else
-                If Page.IsPostBack = False Then
-                    Dim arr(), arrfg As String
-                    Dim i, j As Integer
+                Dim arr(), arrfg As String
+                Dim i, j As Integer
 
-                    ' mnuMode holds key=value pairs joined by "&". The key is matched
-                    ' case-insensitively and only FunFlag is read: "FunFlag=2&x=1" gives "2".
-                    arr = Split(objList("mnuMode") & "", "&")
+                ' mnuMode holds key=value pairs joined by "&". The key is matched
+                ' case-insensitively and only FunFlag is read: "FunFlag=2&x=1" gives "2". It is
+                ' read on every request, postbacks included, since the page object is new each time.
+                arr = Split(objList("mnuMode") & "", "&")
 
-                    j = UBound(arr)
+                j = UBound(arr)
 
-                    For i = 0 To j
-                        arrfg = Split(arr(i), "=")(0)
-                        arrfg = LCase(arrfg)
-                        If arrfg = LCase("FunFlag") Then
-                            strFunFlag = Split(arr(i), "=")(1) & ""
-                        End If
-                    Next i
+                For i = 0 To j
+                    arrfg = Split(arr(i), "=")(0)
+                    arrfg = LCase(arrfg)
+                    If arrfg = LCase("FunFlag") Then
+                        strFunFlag = Split(arr(i), "=")(1) & ""
+                    End If
+                Next i
 
-                End If
             End If
         Else
             Show("您沒有權限進入此單元。")
@@ -660,25 +659,31 @@ Public Class FrmInspectSetting
                 End If
             End If
 
-            ' Values are HTML-encoded before binding, so text containing characters such as & or <
-            ' is matched in its encoded form.
+            ' Values are bound as typed, so text containing characters such as & or < matches the
+            ' stored text.
             If Server.HtmlEncode(DDLBgtDepName.SelectedValue) <> Nothing Then
-                .Parameters.Add(New SqlClient.SqlParameter("@parAcmBgtDepCode", Server.HtmlEncode(DDLBgtDepName.SelectedValue)))
+                .Parameters.Add(New SqlClient.SqlParameter("@parAcmBgtDepCode", DDLBgtDepName.SelectedValue))
             End If
             If Server.HtmlEncode(DDLWorkDepName.SelectedValue) <> Nothing Then
-                .Parameters.Add(New SqlClient.SqlParameter("@parAcmWorkDepCode", Server.HtmlEncode(DDLWorkDepName.SelectedValue)))
+                .Parameters.Add(New SqlClient.SqlParameter("@parAcmWorkDepCode", DDLWorkDepName.SelectedValue))
             End If
             If Server.HtmlEncode(TBAcmWordNum.Text) <> Nothing Then
-                .Parameters.Add(New SqlClient.SqlParameter("@parAcmWordNum", Server.HtmlEncode(TBAcmWordNum.Text)))
+                .Parameters.Add(New SqlClient.SqlParameter("@parAcmWordNum", TBAcmWordNum.Text))
             End If
 
             If Trim(TBPayName.Text) <> "" Then
                 ' The payee name may match anywhere in the name.
-                .Parameters.Add(New SqlClient.SqlParameter("@parAcmPayName", "%" & Server.HtmlEncode(TBPayName.Text) & "%"))
+                .Parameters.Add(New SqlClient.SqlParameter("@parAcmPayName", "%" & TBPayName.Text & "%"))
             End If
         End With
 
-        objDT = GetDbTable(objCmd)
+        ' The temporary table is dropped and the connection released, as in the report path.
+        Try
+            objDT = GetDbTable(objCmd)
+        Finally
+            InspectClass.DelPayDetailTmpDT(strSQL1, objCn)
+            CloseConn(objCn)
+        End Try
 
         Return objDT
     End Function
@@ -714,7 +719,8 @@ Public Class FrmInspectSetting
         objDT = LoadDataSet()
 
         ' Page count rounds up: 45 rows at PageSize 20 gives 45 \ 20 = 2 with remainder 5, so 3
-        ' pages. If the filtered set has shrunk, the index is pulled back to the last page.
+        ' pages. If the filtered set has shrunk, the index is pulled back to the last page, or to
+        ' the first when no row is left.
         intPageCount = objDT.Rows.Count \ DataGrid1.PageSize
 
         If objDT.Rows.Count Mod DataGrid1.PageSize > 0 Then
@@ -722,7 +728,7 @@ Public Class FrmInspectSetting
         End If
 
         If e.NewPageIndex > intPageCount - 1 Then
-            DataGrid1.CurrentPageIndex = intPageCount - 1
+            DataGrid1.CurrentPageIndex = Math.Max(intPageCount - 1, 0)
         End If
 
         DataGrid1.DataSource = objDT
@@ -1028,13 +1034,14 @@ Public Class FrmInspectSetting
         Dim objDT As SortedList
         objDT = GetInspectRptDT()
 
-        Call ExcelHelper.ShowExcelObj.ShowExcel(objDT, "Report08.xls")
+        ' Nothing means the tables could not be built; GetInspectRptDT has shown why.
+        If objDT IsNot Nothing Then Call ExcelHelper.ShowExcelObj.ShowExcel(objDT, "Report08.xls")
     End Sub
 
     ''' <summary>
     ''' Builds the two tables for the Excel export: objDT for subsidy plans (outlay 04) and objDT1
     ''' for commissioned items (02, 03 or zz). Both queries share one connection, closed in the
-    ''' Finally. When an exception is caught, the function returns Nothing.
+    ''' Finally. When an exception is caught, its message is shown and the function returns Nothing.
     ''' </summary>
     Private Function GetInspectRptDT() As SortedList
         Dim objCn As SqlClient.SqlConnection
@@ -1138,6 +1145,7 @@ Public Class FrmInspectSetting
             Dim strErr As String
 
             strErr = ex.Message
+            Show(strErr)
         Finally
             CloseConn(objCn)
         End Try

@@ -65,6 +65,15 @@ Public Class PageTests
         s.Post("BtnSave", New Dictionary(Of String, String) From {{s.CheckBoxes("CBdgSelect").Single(), "on"}})
         Assert.Equal(1, CInt(Flag("actPayVisa", 2102)))
         Assert.Null(Flag("actVisa", 2102))
+
+        ' Each search drops the temporary table it made; a page change after the rows are gone shows none.
+        Dim tempTables = Function() CInt(TestData.Exec("SELECT COUNT(*) FROM pg_tables WHERE tablename LIKE '##%'"))
+        Dim before As Integer = tempTables()
+        s.Post("BtnList", Words("P2101"))
+        Assert.Equal(before, tempTables())
+        s.Post("", Words("NOSUCH"), pager)
+        Assert.Empty(s.CheckBoxes("CBdgSelect"))
+        Assert.Contains("name=""BtnList""", s.Html)
     End Sub
 
     <Fact>

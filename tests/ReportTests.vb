@@ -151,6 +151,22 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub ExemptItems_ADatabaseError_IsShownAndThePageStaysInPrintMode()
+        TestData.Exec("ALTER TABLE Report8 RENAME TO Report8_off")
+        Dim s As WebSession = WebSession.SignedIn()
+        Try
+            s.GetPage("/src/FrmInspectSetting.aspx?MenuID=INSP02")
+            s.Post("BtnPrint", New Dictionary(Of String, String) From {{"TBEDate", ReportData.DayText}, {"DDLWorkDepName", "U2"}})
+        Finally
+            TestData.Exec("ALTER TABLE Report8_off RENAME TO Report8")
+        End Try
+        Assert.Equal(HttpStatusCode.OK, s.LastResponse.StatusCode)
+        Assert.Contains("report8", Regex.Match(s.Html, "alert\(([^)]*)\)").Groups(1).Value.ToLower())
+        Assert.Contains("name=""BtnPrint""", s.Html)
+        Assert.DoesNotContain("name=""BtnList""", s.Html)
+    End Sub
+
+    <Fact>
     Public Sub ExemptItems_PaidMoneyKind_CountsOnlyPaidLines()
         Assert.Equal({"合計|1000|1000", "公務預算合計|1000|1000", "工作計畫甲|1000|1000", "01 分支計畫一|1000|1000",
                       "小計|1000|1000", "02 分支計畫二|0|0", "小計|0|0"}, Lines(SheetRows(PrintExempt("2"), 0), 1, 4, 8))
