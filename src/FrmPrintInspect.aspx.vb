@@ -171,8 +171,9 @@ Public Class FrmPrintInspect
             Call LoadPlanData()
             Call LoadOulData(strOulCode)
         End If
-        If DDLPlan.SelectedValue <> "" Then
-            ' Plan values have the form "year:code" from GetLastPlanCodeSQL. Chr(58) is ":".
+        If DDLPlan.SelectedValue.IndexOf(":") > 0 Then
+            ' Plan values have the form "year:code" from GetLastPlanCodeSQL. Chr(58) is ":". The
+            ' two "all" items, "A" and "B", carry no code.
             tmpOulYear = DDLPlan.SelectedValue.Split(Chr(58))(0)
             tmpPlanCode = DDLPlan.SelectedValue.Split(Chr(58))(1)
         End If
@@ -308,7 +309,7 @@ Public Class FrmPrintInspect
                 strBDate = WebDateFun.StrToDate(DateStr, 1)
                 strEDate = WebDateFun.StrToDate(DateStr, 31)
             End If
-            strWhere = strWhere & "  AND (ISNULL( A.plnCreateDate,'')<='" & strEDate & "' AND ( ISNULL(A.plnStopFlag,'')<>'Y' OR A.plnStopDate>'" & strBDate & "') "
+            strWhere = strWhere & "  AND (ISNULL( A.plnCreateDate,'')<='" & strEDate & "' AND ( ISNULL(A.plnStopFlag,'')<>'Y' OR A.plnStopDate>'" & strBDate & "')) "
         End If
         If Code <> Nothing Then
             If JoinCodeFlag <> Nothing AndAlso Code <> Nothing AndAlso Code.IndexOf(JoinCodeFlag) >= 0 Then

@@ -134,6 +134,16 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub FrmPrintInspect_AReportWithTheAllPlansItemsPostsBackWithOneChosen()
+        TestData.Exec("INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuUrl, mnuMode) VALUES ('RPT01', @p0, 'FrmPrintInspect.aspx', 'RptFlag=1')", "月報")
+        Dim s As WebSession = WebSession.SignedIn()
+        s.GetPage("/src/FrmPrintInspect.aspx?MenuID=RPT01")
+        s.Post("", New Dictionary(Of String, String) From {{"DDLPlan", "A"}})
+        Assert.Equal(HttpStatusCode.OK, s.LastResponse.StatusCode)
+        Assert.Contains("name=""BtnPrint""", s.Html)
+    End Sub
+
+    <Fact>
     Public Sub APageOpenedWithNoSessionGoesToTheSignInPage()
         Dim s As New WebSession()
         s.GetPage("/src/FrmInspect.aspx")
