@@ -46,7 +46,7 @@ Partial Public Class FrmEditInspectMemo
                 & "               ) Values ( " & vbNewLine _
                 & "               " & intAcmYear & "," & intAcmNo & ", 0 " & vbNewLine _
                 & "               ," & intAcmNo1 & ", 0,0,0 " & vbNewLine _
-                & "               , 0,0,0,0,0," & intAcmNo & ",@parAcmMemo" & vbNewLine _
+                & "               , 0,0,0,0,0," & intAcmNoPrv & ",@parAcmMemo" & vbNewLine _
                 & "               ) "
 
         Dim cmd As New SqlCommand
@@ -89,7 +89,7 @@ Partial Public Class FrmEditInspectMemo
 
             ' With no stored note, the acmmemo query value is shown instead.
             If strMemo = "" Then
-                strMemo = Server.UrlDecode(Server.HtmlEncode(Request.QueryString("acmmemo")))
+                strMemo = Request.QueryString("acmmemo")
             End If
 
             Return strMemo
@@ -133,6 +133,8 @@ Partial Public Class FrmEditInspectMemo
 
         Catch ex As Exception
             Label2.Text = ex.Message
+            ' The caller must not go on to report success.
+            Throw
         End Try
     End Sub
 

@@ -134,6 +134,24 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub FrmEditInspectMemo_KeepsThePreviousVoucherNumberAndReportsMarksThatFail()
+        TestData.Voucher(2202, "P2202", 400, "頁測己", TestData.BranchPlan, "04")
+        Dim s As WebSession = WebSession.SignedIn()
+        s.GetPage("/src/FrmEditInspectMemo.aspx?acmyear=" & TestData.Year & "&acmno=2203&acmno1=0&acmnoprv=2202")
+        s.Post("BtnSave", New Dictionary(Of String, String) From {{"TBMemo", "前號備註"}})
+        Assert.Equal(2202, CInt(TestData.Exec("SELECT acmNoPrv FROM Report8 WHERE acmYear=@p0 AND acmNo=2203", TestData.Year)))
+
+        TestData.Exec("ALTER TABLE actPayVisa1 RENAME TO actPayVisa1_off")
+        Try
+            s.Post("BtnSave", New Dictionary(Of String, String) From {{"CBAll", "on"}})
+        Finally
+            TestData.Exec("ALTER TABLE actPayVisa1_off RENAME TO actPayVisa1")
+        End Try
+        Assert.DoesNotContain("存檔成功。", s.Html)
+        Assert.Contains("actpayvisa1", s.Html.ToLower())
+    End Sub
+
+    <Fact>
     Public Sub FrmPrintInspect_AReportWithTheAllPlansItemsPostsBackWithOneChosen()
         TestData.Exec("INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuUrl, mnuMode) VALUES ('RPT01', @p0, 'FrmPrintInspect.aspx', 'RptFlag=1')", "月報")
         Dim s As WebSession = WebSession.SignedIn()
