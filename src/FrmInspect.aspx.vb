@@ -266,13 +266,13 @@ Public Class FrmInspect
         cmd.Connection = conn
         cmd.Transaction = Tran
 
-        For X = 0 To Me.DataGrid1.Items.Count - 1
-            CBtemp = Me.DataGrid1.Items(X).FindControl("CBdgSelect")
-            If (CBtemp.Checked AndAlso Val(CBtemp.ToolTip) = 0) Or (Not CBtemp.Checked AndAlso Val(CBtemp.ToolTip) <> 0) Then
-                UpdateInspectData(cmd, CBtemp.Checked, CType(DataGrid1.Items(X).Cells(1).Text, Integer), CType(DataGrid1.Items(X).Cells(11).Text, Integer), 0, CType(DataGrid1.Items(X).Cells(12).Text, Integer), 0, 0, 0, 0, 0, 0, 0, 0)
-            End If
-        Next
         Try
+            For X = 0 To Me.DataGrid1.Items.Count - 1
+                CBtemp = Me.DataGrid1.Items(X).FindControl("CBdgSelect")
+                If (CBtemp.Checked AndAlso Val(CBtemp.ToolTip) = 0) Or (Not CBtemp.Checked AndAlso Val(CBtemp.ToolTip) <> 0) Then
+                    UpdateInspectData(cmd, CBtemp.Checked, CType(DataGrid1.Items(X).Cells(1).Text, Integer), CType(DataGrid1.Items(X).Cells(11).Text, Integer), 0, CType(DataGrid1.Items(X).Cells(12).Text, Integer), 0, 0, 0, 0, 0, 0, 0, 0)
+                End If
+            Next
             Tran.Commit()
             ShowListData()
         Catch ex As Exception
