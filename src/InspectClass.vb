@@ -11,9 +11,7 @@ Public Class InspectClass
         Dim tmpSQL As String
         tmpSQL = " SELECT  Top 1  sysOrgName From basBaseData "
 
-        Dim SysOrgName As String
-        SysOrgName = ToolsFun.MsDbFun.GetDbVal(tmpSQL, Nothing, Nothing, Nothing, -1)
-        GetSysOrgName = SysOrgName
+        Return ToolsFun.MsDbFun.GetDbVal(tmpSQL)
     End Function
 
     Private Shared Function SqlQuote(ByVal parValue As String) As String
@@ -113,7 +111,7 @@ Public Class InspectClass
 
         If parPlanCode <> Nothing Then
             If parPlanCode.IndexOf(":") > 0 Then
-                Dim tmpArr() As [String] = parPlanCode.Split(":")
+                Dim tmpArr() As String = parPlanCode.Split(":")
                 tmpTable &= " And IsNull(V1.acvOutlayYear, V.acvOutlayYear)= " & Val(tmpArr(0)) & " And IsNull(V1.acvPlanCode, V.acvPlanCode) Like '" & SqlQuote(tmpArr(1)) & "%'  " & vbCrLf
             Else
                 If parOulYear = Nothing Then
@@ -232,7 +230,7 @@ Public Class InspectClass
 
         If parPlanCode <> Nothing Then
             If parPlanCode.IndexOf(":") > 0 Then
-                Dim tmpArr() As [String] = parPlanCode.Split(":")
+                Dim tmpArr() As String = parPlanCode.Split(":")
                 tmpTable &= " And IsNull(V1.acvOutlayYear, V.acvOutlayYear)= " & Val(tmpArr(0)) & " And IsNull(V1.acvPlanCode, V.acvPlanCode) Like '" & SqlQuote(tmpArr(1)) & "%'  " & vbCrLf
             Else
                 If parOulYear = Nothing Then
@@ -290,7 +288,7 @@ Public Class InspectClass
 
         Dim tmpSqlTxt As String
         tmpSqlTxt = GetInspectSql(parAcmYear, parBDate, parEDate, parOulYear, parPlanCode, parWorkDep, parPayName, parMoney, parMemo, parStatusFlag, parAcmWordNum, parWhereTxt, parOrderTxt)
-        GetInspectDT = ToolsFun.MsDbFun.GetDbTable(tmpSqlTxt, Nothing, Nothing, Nothing, -1)
+        GetInspectDT = ToolsFun.MsDbFun.GetDbTable(tmpSqlTxt)
     End Function
 
     #Region "referance DataModule.vb"
@@ -903,7 +901,7 @@ Public Class InspectClass
             .Parameters.Clear()
             .CommandText = tmpSqlTxt
             Try
-                ToolsFun.MsDbFun.GetDbVal(parSqlCm, Nothing, Nothing, -1)
+                ToolsFun.MsDbFun.GetDbVal(parSqlCm)
             Catch ex As Exception
                 Throw ex
             End Try
@@ -1031,7 +1029,7 @@ Public Class InspectClass
 
         tmpSqlTxt = "SELECT * INTO " & PayDetail_TmpTableName & " FROM (" & tmpSqlTxt & ") EV "
         Try
-            ToolsFun.MsDbFun.GetDbVal(tmpSqlTxt, Params, Conn, Nothing, -1)
+            ToolsFun.MsDbFun.GetDbVal(tmpSqlTxt, Params, Conn)
             CreateNewBaseSQLTmpDT = PayDetail_TmpTableName
         Catch ex As Exception
             CreateNewBaseSQLTmpDT = Nothing
@@ -1044,7 +1042,7 @@ Public Class InspectClass
             If PayDetail_TmpTableName <> "" Then
                 Dim tmpSqlTxt As String
                 tmpSqlTxt = "DROP TABLE " & PayDetail_TmpTableName
-                ToolsFun.MsDbFun.GetDbVal(tmpSqlTxt, Nothing, Conn, Nothing, -1)
+                ToolsFun.MsDbFun.GetDbVal(tmpSqlTxt, , Conn)
                 PayDetail_TmpTableName = Nothing
             End If
             DelPayDetailTmpDT = True
