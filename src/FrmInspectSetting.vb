@@ -167,22 +167,22 @@ Public Class FrmInspectSetting
     ''' </summary>
     Private Sub LoadOulDataV1(Optional ByVal parOulCode As String = Nothing)
         Dim intYear As Integer = 0
-        Dim strAcmCode As String = ""
-        Dim strAcmCodeFilter As String = " And (A.oulOutlayCode Like '0251%' Or A.oulOutlayCode Like '04%' ) "
-        Dim arrAcmCode As String()
+        Dim strPlanCode As String = ""
+        Dim strOulCodeFilter As String = " And (A.oulOutlayCode Like '0251%' Or A.oulOutlayCode Like '04%' ) "
+        Dim arrPlanCode As String()
 
         If DDLPlanName.SelectedValue <> "" Then
-            arrAcmCode = DDLPlanName.SelectedValue.Split(":")
-            If UBound(arrAcmCode) = 1 Then
-                intYear = Val(arrAcmCode(0))
-                strAcmCode = arrAcmCode(1)
+            arrPlanCode = DDLPlanName.SelectedValue.Split(":")
+            If UBound(arrPlanCode) = 1 Then
+                intYear = Val(arrPlanCode(0))
+                strPlanCode = arrPlanCode(1)
             Else
                 intYear = 0
-                strAcmCode = ""
+                strPlanCode = ""
             End If
         End If
 
-        SetItems(DDLOul, GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intYear, , strAcmCode, , Date.Today.Date, , ":", True, , strAcmCodeFilter), "......", , , False)
+        SetItems(DDLOul, GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intYear, , strPlanCode, , Date.Today.Date, , ":", True, , strOulCodeFilter), "......", , , False)
 
         If parOulCode <> Nothing Then
             DDLOul.SelectedIndex = FindIdx(DDLOul.Items, IIf(intYear = 0, CStr(intDefYear) & ":" & parOulCode, intYear & ":" & parOulCode))
@@ -383,14 +383,14 @@ Public Class FrmInspectSetting
     End Function
 
 
-    Private Sub GetProviesPlan()
+    Private Sub GetPreviousPlan()
         Dim objDT As DataTable
         Dim i As Integer
         Dim objItem As ListItem
         Dim strSQL As String
 
         ' Plans of level 4 and deeper; GetFlag 2 also accepts a plan through a matching child.
-        strSQL = GetLastPlanCodeSQL(0, Nothing, Nothing, Nothing, 4, Nothing, 0, Nothing, , Nothing, 2)
+        strSQL = GetLastPlanCodeSQL(, , , , 4, , , , , , 2)
 
         objDT = GetDbTable(strSQL)
 
@@ -554,11 +554,10 @@ Public Class FrmInspectSetting
     ''' number, units and payee.
     ''' </summary>
     Private Function LoadDataSet() As DataTable
-        Dim strSQL, strSQL1, strKey As String
+        Dim strSQL, strSQL1 As String
         Dim objDT As DataTable
         Dim objCn As SqlClient.SqlConnection
         Dim objCmd As SqlClient.SqlCommand
-        Dim objCmd1 As SqlClient.SqlCommand
 
         objCn = NewConn()
 
@@ -827,18 +826,15 @@ Public Class FrmInspectSetting
     ''' </summary>
     Public Shared Function GetSysOrgName() As String
         Dim strSQL As String
-        Dim strOrgName As String
 
         strSQL = " SELECT  Top 1  sysOrgName From basBaseData "
 
-        strOrgName = GetDbVal(strSQL)
-
-        Return strOrgName
+        Return GetDbVal(strSQL)
     End Function
 
     Private Function GetReport08DT(Optional ByVal EDateStr As String = Nothing, Optional ByVal SDateStr As String = Nothing, Optional ByVal parAcmYear As Integer = 0, Optional ByVal parOulCode As String = Nothing, Optional ByVal parPlanCode As String = Nothing, Optional ByVal parAcmWordNum As String = Nothing, Optional ByVal parPassFlag As String = Nothing, Optional ByVal parAcmBgtDepCode As String = Nothing, Optional ByVal parAcmWorkDepCode As String = Nothing, Optional ByVal parAcmMemo As String = Nothing, Optional ByVal parInspectFlag As String = Nothing, Optional ByVal parAcvMoney As Double = 0, Optional ByVal parTitleFlag As String = "1", Optional ByVal parMoneyKind As String = "1", Optional ByRef parCn As SqlClient.SqlConnection = Nothing) As DataTable
         Dim objCmd As SqlClient.SqlCommand
-        Dim strSQL, strSQL1, strKey, strTitle As String
+        Dim strSQL, strSQL1 As String
 
         ' The inspect-status argument is fixed at "1", the value the grid shows as checked, so the
         ' report covers only lines marked that way. The returned text is used as derived table DS
@@ -1048,9 +1044,8 @@ Public Class FrmInspectSetting
         objCn = NewConn()
 
         Try
-            Dim objDT, objDT1, objDT2 As DataTable
-            Dim objDR, objDR1 As DataRow
-            Dim strRPTTitle As String
+            Dim objDT, objDT1 As DataTable
+            Dim objDR As DataRow
 
             ' With no outlay chosen, both tables are queried: 04 for subsidy plans with title "1",
             ' and zz for commissioned items with title "2".
@@ -1142,10 +1137,7 @@ Public Class FrmInspectSetting
             Return objSL
 
         Catch ex As Exception
-            Dim strErr As String
-
-            strErr = ex.Message
-            Show(strErr)
+            Show(ex.Message)
         Finally
             CloseConn(objCn)
         End Try
