@@ -172,17 +172,17 @@ Public Class FrmPrintInspect
             Call LoadOulData(strOulCode)
         End If
         If DDLPlan.SelectedValue.IndexOf(":") > 0 Then
-            ' Plan values have the form "year:code" from GetLastPlanCodeSQL. Chr(58) is ":". The
-            ' two "all" items, "A" and "B", carry no code.
-            tmpOulYear = DDLPlan.SelectedValue.Split(Chr(58))(0)
-            tmpPlanCode = DDLPlan.SelectedValue.Split(Chr(58))(1)
+            ' Plan values have the form "year:code" from GetLastPlanCodeSQL. The two "all" items,
+            ' "A" and "B", carry no code.
+            tmpOulYear = DDLPlan.SelectedValue.Split(":"c)(0)
+            tmpPlanCode = DDLPlan.SelectedValue.Split(":"c)(1)
         End If
         If DDLOul.SelectedValue <> "" Then
             ' A value with a colon after its first character carries its own year. Any other value
             ' is taken whole as the outlay code.
             If DDLOul.SelectedValue.IndexOf(":") > 0 Then
-                tmpOulYear = DDLOul.SelectedValue.Split(Chr(58))(0)
-                tmpOulCode = DDLOul.SelectedValue.Split(Chr(58))(1)
+                tmpOulYear = DDLOul.SelectedValue.Split(":"c)(0)
+                tmpOulCode = DDLOul.SelectedValue.Split(":"c)(1)
             Else
                 tmpOulCode = DDLOul.SelectedValue
             End If
@@ -195,7 +195,7 @@ Public Class FrmPrintInspect
         Else
             SetItems(DDLPlan, GetDepPlanDT(, , , , Date.Today.Date, "<=4", , , 2), "......", , , True)
         End If
-        GetProviesPlan()
+        GetPreviousPlan()
     End Sub
 
     Private Sub LoadOulData(Optional ByVal parOulCode As String = Nothing)
@@ -205,7 +205,7 @@ Public Class FrmPrintInspect
         If parOulCode <> Nothing Then DDLOul.SelectedIndex = FindIdx(DDLOul.Items, IIf(intYear = 0, intDefYear, intYear) & ":" & parOulCode)
     End Sub
 
-    Private Sub GetProviesPlan()
+    Private Sub GetPreviousPlan()
         Dim strMySQL As String
         Dim i As Integer
         ' Level 4 becomes "plnLevel >= 4", and GetFlag 2 also admits plans through a child plan.
@@ -410,7 +410,6 @@ Public Class FrmPrintInspect
     End Function
 
     Private Function CheckAllInputData() As String
-        Dim ShowMsg As String
         Dim BDate, EDate As Date
         If TBBDate.Visible = False Then
             ' When the begin date is hidden, it is forced to January 1 of the end date's year, so
@@ -442,7 +441,7 @@ Public Class FrmPrintInspect
             WebMsgFun.Show(ErrStr)
             Exit Sub
         Else
-            ' "A" and "B" are the two extra items added by GetProviesPlan. They filter on the main
+            ' "A" and "B" are the two extra items added by GetPreviousPlan. They filter on the main
             ' record's budget kind, with a null kind counted as '0', so "A" selects kind 0 and "B"
             ' selects kind 1. Neither applies a plan or outlay code.
             If DDLPlan.SelectedValue = "A" Then
@@ -454,15 +453,15 @@ Public Class FrmPrintInspect
             Else
                 If DDLOul.SelectedValue <> "" Then
                     If DDLOul.SelectedValue.IndexOf(":") > 0 Then
-                        tmpOulYear = DDLOul.SelectedValue.Split(Chr(58))(0)
-                        tmpOulCode = DDLOul.SelectedValue.Split(Chr(58))(1)
+                        tmpOulYear = DDLOul.SelectedValue.Split(":"c)(0)
+                        tmpOulCode = DDLOul.SelectedValue.Split(":"c)(1)
                     Else
                         tmpOulCode = DDLOul.SelectedValue
                     End If
                 End If
                 If DDLPlan.SelectedValue <> "" Then
-                    tmpOulYear = DDLPlan.SelectedValue.Split(Chr(58))(0)
-                    tmpPlanCode = DDLPlan.SelectedValue.Split(Chr(58))(1)
+                    tmpOulYear = DDLPlan.SelectedValue.Split(":"c)(0)
+                    tmpPlanCode = DDLPlan.SelectedValue.Split(":"c)(1)
                 End If
             End If
             ' Report 8 takes its two tables from ShowRpt08 and uses the shared Reports folder one
@@ -517,17 +516,17 @@ Public Class FrmPrintInspect
                     ' 101 to 109 use Report01.xls, and any other flag is padded to two digits, so
                     ' "5" gives Report05.xls.
                     If strRptFlag > 200 And strRptFlag < 220 Then
-                        showExcel(objDT, "Report" & Format(Val(2), "0#") & ".xls", tmpGroupField, True, strSortKey) '型態表
+                        showExcel(objDT, "Report02.xls", tmpGroupField, True, strSortKey) '型態表
                     ElseIf strRptFlag > 100 And strRptFlag < 110 Then
-                        showExcel(objDT, "Report" & Format(Val(1), "0#") & ".xls", tmpGroupField, True, strSortKey) '月報表
+                        showExcel(objDT, "Report01.xls", tmpGroupField, True, strSortKey) '月報表
                     Else
                         showExcel(objDT, "Report" & Format(Val(strRptFlag), "0#") & ".xls", tmpGroupField, True, strSortKey) '季報表
                     End If
                 Else
                     If strRptFlag > 200 And strRptFlag < 220 Then
-                        showExcel(objDT, "Report" & Format(Val(2), "0#") & ".xls", tmpGroupField, False, strSortKey) '型態表
+                        showExcel(objDT, "Report02.xls", tmpGroupField, False, strSortKey) '型態表
                     ElseIf strRptFlag > 100 And strRptFlag < 110 Then
-                        showExcel(objDT, "Report" & Format(Val(1), "0#") & ".xls", tmpGroupField, False, strSortKey) '月報表
+                        showExcel(objDT, "Report01.xls", tmpGroupField, False, strSortKey) '月報表
                     Else
                         showExcel(objDT, "Report" & Format(Val(strRptFlag), "0#") & ".xls", tmpGroupField, False, strSortKey) '季報表
                     End If
