@@ -71,21 +71,21 @@ Public Class FrmInspect
 
 
     Private Sub LoadOulData(Optional ByVal parOulCode As String = Nothing)
-        Dim strYear As Integer = 0
+        Dim intYear As Integer = 0
         Dim strPlanCode As String = ""
         If Me.DDLPlan.SelectedValue <> "" Then
             Dim arrData() As String = Me.DDLPlan.SelectedValue.Split(":")
             If UBound(arrData) = 1 Then
-                strYear = Val(arrData(0))
+                intYear = Val(arrData(0))
                 strPlanCode = arrData(1)
             Else
-                strYear = intDefYear
+                intYear = intDefYear
                 strPlanCode = ""
             End If
         End If
-        WebDDListFun.SetItems(Me.DDLOul, BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", strYear, , , , Date.Today.Date, "=1", ":", True), "......")
+        WebDDListFun.SetItems(Me.DDLOul, BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intYear, , , , Date.Today.Date, "=1", ":", True), "......")
         If parOulCode <> Nothing Then
-            Me.DDLOul.SelectedIndex = WebDDListFun.FindIdx(Me.DDLOul.Items, CStr(IIf(strYear = 0, CStr(intDefYear) + ":" + parOulCode, CStr(strYear) + ":" + parOulCode)))
+            Me.DDLOul.SelectedIndex = WebDDListFun.FindIdx(Me.DDLOul.Items, CStr(IIf(intYear = 0, CStr(intDefYear) + ":" + parOulCode, CStr(intYear) + ":" + parOulCode)))
         End If
     End Sub
 
@@ -94,7 +94,7 @@ Public Class FrmInspect
         WebDDListFun.SetItems(Me.DDLPlan, BaseCodeDT.GetDepPlanDT(, , , , Date.Today.Date, 1, ":", , 2), "......", , , True)
     End Sub
 
-    Private Sub GetProviesPlan()
+    Private Sub GetPreviousPlan()
         Dim sqlstr As String
         Dim dtbtemp As DataTable
         Dim Idx As Integer
@@ -107,12 +107,12 @@ Public Class FrmInspect
         If Me.strRptFlag = "1" Or Me.strRptFlag = "2" Then
             Dim NewLSTitem As New ListItem
             NewLSTitem.Value = "A"
-            NewLSTitem.Text = "全部" + CType("(本年度)", String)
+            NewLSTitem.Text = "全部(本年度)"
             Me.DDLPlan.Items.Insert(1, NewLSTitem)
 
             NewLSTitem = New ListItem
             NewLSTitem.Value = "B"
-            NewLSTitem.Text = "全部" + CType("(以前年度)", String)
+            NewLSTitem.Text = "全部(以前年度)"
             Me.DDLPlan.Items.Insert(2, NewLSTitem)
         End If
     End Sub
@@ -217,17 +217,17 @@ Public Class FrmInspect
     Private Sub ShowListData()
         Dim dtb As DataTable
         Dim stroul As String
-        Dim strPlan As String
+        Dim strOulCode As String
 
         Dim arrData() As String
 
         If Server.HtmlEncode(DDLOul.SelectedValue) <> "" Then
             If Server.HtmlEncode(DDLOul.SelectedValue).IndexOf(":") > 0 Then
                 arrData = Server.HtmlEncode(DDLOul.SelectedValue).Split(":")
-                strPlan = arrData(1).Replace("'", "''")
+                strOulCode = arrData(1).Replace("'", "''")
             End If
 
-            stroul = " And  IsNull(V1.acvOutlayCode, V.acvOutlayCode) Like '" + strPlan + "%' "
+            stroul = " And  IsNull(V1.acvOutlayCode, V.acvOutlayCode) Like '" + strOulCode + "%' "
         End If
 
 
