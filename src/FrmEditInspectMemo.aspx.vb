@@ -8,7 +8,6 @@ Partial Public Class FrmEditInspectMemo
 #Region "Page.Load"
     Dim intAcmYear, intAcmNo, intAcmNoPrv, intAcmNo1, intAcmNo2 As Integer
     Dim intAcpPayYear, intAcpPayNo, intAcpPayNo1 As Integer
-    Dim strMemo As String
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         ' A missing key converts to 0, but non-numeric text throws and fails the page.
@@ -22,7 +21,6 @@ Partial Public Class FrmEditInspectMemo
         intAcpPayNo1 = CInt(Val(Request.QueryString("acppayno1") & ""))
 
         intAcmNoPrv = CType(Request.QueryString("acmnoprv"), Integer)
-        strMemo = Request.QueryString("acmnoprv")
 
         ' Loading only on the first request keeps the user's edited text across the Save postback.
         If Not IsPostBack Then
